@@ -183,7 +183,7 @@ Public Class clsConsole
                 End If
 
                 'Check to see that all characters are valid; Spaces should be converted
-                If b.Length < 43 Then Exit Sub
+                If b.Length < 44 Then Exit Sub
                 ' A zero byte anywhere in 6..43 drops the whole packet. Colons become spaces so
                 ' they are not taken for digits. Clock bytes 2..5 are outside this range because
                 ' FigureOutClock reads their colons itself.
