@@ -578,7 +578,7 @@ Public Class clsConsole
                             Else
                                 'Guest penalty is most recent penalty
                                 If dt3.Ticks > 0 And dt4.Ticks = 0 Then
-                                    If dt2.Ticks >= dt3.Ticks Then
+                                    If dt1.Ticks >= dt3.Ticks Then
                                         'guest pen expires after home pen
                                         s(22) = s(13).Trim
                                     Else
@@ -586,7 +586,7 @@ Public Class clsConsole
                                         s(22) = s(11)
                                     End If
                                 ElseIf dt4.Ticks > 0 And dt3.Ticks = 0 Then
-                                    If dt2.Ticks >= dt4.Ticks Then
+                                    If dt1.Ticks >= dt4.Ticks Then
                                         'guest pen expires after home pen
                                         s(22) = s(13).Trim
                                     Else

@@ -78,6 +78,15 @@ Public Class clsConsoleTests
         Assert.Equal({"ChangeDrawSpeed True", "ChangeDrawSpeed False"}, raised.Where(Function(r) r.StartsWith("Change")))
     End Sub
 
+    <Fact>
+    Public Sub PowerPlayLastsUntilTheShorterPenaltyOfTheTeamWithMoreEnds()
+        ' Home 1:30; guest 1:00 and then 2:00. At 1:00 the guests are back to four on four.
+        Dim penalties As String = "12" & ChrW(&HB1) & ChrW(&HB3) & "0" & "     " &
+                                  " 7" & ChrW(&HB1) & ChrW(&HB0) & "0" & " 9" & ChrW(&HB2) & ChrW(&HB0) & "0"
+        Array.ForEach(Frame("t" & ":485" & "1" & " 0 0" & Filler & penalties & "@"), AddressOf con.PassByte)
+        Assert.Equal({"T", "F", "1:00", ""}, Assert.Single(ready).Skip(20))
+    End Sub
+
     Public Shared ReadOnly Property BadInput As IEnumerable(Of Object())
         Get
             Dim badChecksum() As Byte = Frame(Status)
