@@ -107,7 +107,7 @@ Public Class clsConsole
             Case Else
                 ' Bytes are kept only between STX and ETX. Anything after ETX is ignored until the
                 ' next STX.
-                If (rs = ReadState.InPacket = True And Not rs = ReadState.EndReached = True) Then
+                If rs = ReadState.InPacket And Not rs = ReadState.EndReached Then
                     ' Bytes past index 44 are dropped silently. Index 45 stays free so the ETX
                     ' still fits.
                     If Not iNextBytePos = 45 Then
@@ -119,11 +119,10 @@ Public Class clsConsole
         End Select
     End Sub
     Private Sub ValidatePacket(ByVal b() As Byte)
-        Dim p As Predicate(Of Byte) = AddressOf ETXFound
         ' The last ETX marks the end of the packet. After ETX no more bytes are stored until the
         ' next STX, and the checksum is at least 32, so no stored byte after the terminator can be
         ' 13. With no ETX the index is -1 and NewArray is empty.
-        Dim Val_Loc As Integer = Array.FindLastIndex(b, p)
+        Dim Val_Loc As Integer = Array.FindLastIndex(b, AddressOf ETXFound)
 
         ' Sized so the ETX is the last element, which puts the checksum at Val_Loc - 1.
         ' GetChecksum depends on this layout.
@@ -164,23 +163,17 @@ Public Class clsConsole
         Next
         Dim l As Long = sum And 127
         If l < 32 Then l += 32
-        Dim by As Byte = CType(l, Byte)
-        Return by
+        Return CType(l, Byte)
     End Function
     Private Sub ParsePacket(ByVal b() As Byte)
         ' b(0) is STX and b(1) is the packet type: 't' for status, 'h'/'H' and 'g'/'G' for team
         ' names. Other types are ignored.
         Select Case b(1)
             Case Asc("t")
-                Dim s(0) As String
-                ReDim s(Data_Fields.Length - 1)
-                Dim arrycnt As Integer = -255
-                arrycnt = s.Length - 1
-                If Not arrycnt = -255 Then
-                    For i As Integer = 0 To arrycnt
-                        s(i) = New String("")
-                    Next
-                End If
+                Dim s(Data_Fields.Length - 1) As String
+                For i As Integer = 0 To s.Length - 1
+                    s(i) = ""
+                Next
 
                 'Check to see that all characters are valid; Spaces should be converted
                 If b.Length < 44 Then Exit Sub
@@ -205,7 +198,6 @@ Public Class clsConsole
                     HighSpeedDrawing = bHighSpeed
                     RaiseEvent ChangeDrawSpeed(HighSpeedDrawing)
                 End If
-                bHighSpeed = False
 
                 '1 | PeriodInt  - Period, but as number byte
                 s(1) = Chr(b(6))
@@ -405,8 +397,7 @@ Public Class clsConsole
                                     bCryFoul = True
                                 End Try
                                 If iP >= 1 And Not bCryFoul Then
-                                    Dim d As Decimal = iP Mod 2
-                                    If d = 0 Then
+                                    If iP Mod 2 = 0 Then
                                         RaiseEvent DataEvent("EvenPeriod_TALRENIXHockey")
                                     Else
                                         RaiseEvent DataEvent("OddPeriod_TALRENIXHockey")
@@ -418,7 +409,7 @@ Public Class clsConsole
 
                     'If ClockRunning changed from False to True, or visa-versa
                     If Not Data_Fields(15).Trim.ToUpper = s(15).Trim.ToUpper And Not Data_Fields(15).Trim.ToUpper = "" And Not Data_Fields(15).Trim.ToUpper.Contains("#") Then
-                        If s(15).Trim.ToUpper <> "" And s(15).Trim.ToUpper <> "" Then
+                        If s(15).Trim.ToUpper <> "" Then
                             If s(15).Trim.ToUpper = "T" Then
                                 'Clock started raise "GameClockStarted_TALRENIXHockey"
                                 RaiseEvent DataEvent("GameClockStarted_TALRENIXHockey")
@@ -431,7 +422,7 @@ Public Class clsConsole
 
                     'If EndOfPeriod is changed from F to T means end of period.  Text will appear and clock will be zero.
                     If Not Data_Fields(17).Trim.ToUpper = s(17).Trim.ToUpper And Not Data_Fields(17).Trim.ToUpper = "" And Not Data_Fields(17).Trim.ToUpper.Contains("#") Then
-                        If s(17).Trim.ToUpper <> "" And s(17).Trim.ToUpper <> "" Then
+                        If s(17).Trim.ToUpper <> "" Then
                             If s(17).Trim.ToUpper = "T" Then RaiseEvent DataEvent("EndOfPeriod_TALRENIXHockey")
                         End If
                     End If
@@ -602,14 +593,6 @@ Public Class clsConsole
                         s(22) = ""
                         s(23) = ""
                     End If
-
-                    'Clean up date time objects.
-                    iPenHome = 0
-                    iPenGuest = 0
-                    dt1 = New DateTime
-                    dt2 = New DateTime
-                    dt3 = New DateTime
-                    dt4 = New DateTime
 
                     '18  |  Home Name  |  The home team's name
                     '19  |  Guest Name   |  The guest team's name
