@@ -75,13 +75,13 @@ Public Class clsConsole
             Exit Sub
         End If
     End Sub
-    Private myINI As Boolean
+    Private myInitialized As Boolean
     Public Property Initialized() As Boolean
         Get
-            Return myINI
+            Return myInitialized
         End Get
         Set(ByVal value As Boolean)
-            myINI = value
+            myInitialized = value
         End Set
     End Property
     'Console Specific Code-----------------------------------------------------------------------------------
@@ -121,22 +121,22 @@ Public Class clsConsole
     Private Sub ValidatePacket(ByVal b() As Byte)
         ' The last ETX marks the end of the packet. After ETX no more bytes are stored until the
         ' next STX, and the checksum is at least 32, so no stored byte after the terminator can be
-        ' 13. With no ETX the index is -1 and NewArray is empty.
-        Dim Val_Loc As Integer = Array.FindLastIndex(b, AddressOf ETXFound)
+        ' 13. With no ETX the index is -1 and bPacket is empty.
+        Dim iEtxIndex As Integer = Array.FindLastIndex(b, AddressOf ETXFound)
 
-        ' Sized so the ETX is the last element, which puts the checksum at Val_Loc - 1.
+        ' Sized so the ETX is the last element, which puts the checksum at iEtxIndex - 1.
         ' GetChecksum depends on this layout.
-        Dim NewArray(Val_Loc) As Byte
-        If Val_Loc > 1 Then
+        Dim bPacket(iEtxIndex) As Byte
+        If iEtxIndex > 1 Then
             'Copy bytes to smaller array
-            For i As Integer = 0 To Val_Loc
-                NewArray(i) = b(i)
+            For i As Integer = 0 To iEtxIndex
+                bPacket(i) = b(i)
             Next
-            Dim b1 As Byte = GetChecksum(NewArray)
+            Dim bChecksum As Byte = GetChecksum(bPacket)
             ' The packet is parsed only when the computed checksum equals the byte just before the
             ' ETX. Otherwise it is silently discarded.
-            If b1 = NewArray(Val_Loc - 1) Then
-                ParsePacket(NewArray)
+            If bChecksum = bPacket(iEtxIndex - 1) Then
+                ParsePacket(bPacket)
             End If
         End If
     End Sub
@@ -223,37 +223,37 @@ Public Class clsConsole
                 '7   | Home Pen#1 Time   | 3-byte value Example: "5", "4", ".", or "5", "4", ".". Null values should be converted to blanks. When "." present, include colon.
                 '8   | Home Pen#2 Num   | Two-byte ASCII for home team Players' number Example: "26". Null values should be converted to blanks" "
                 '9   | Home Pen#2 Time   | 3-byte value Example: "5", "4", ".", or "5", "4", ".". Null values should be converted to blanks" ".
-                Dim bHasDots As Boolean = False
+                Dim bHasHundreds As Boolean = False
                 ' A byte above 128 in either home score digit means the score has a hundreds
                 ' digit. That bit is stripped and "1" is put in front. Example: b(7)=&HB0 ('0'
                 ' plus 128) and b(8)='5' give "105".
                 If b(7) = Asc(":"c) Then b(7) = Asc(" "c)
                 If b(7) > 128 Then
                     b(7) -= 128
-                    bHasDots = True
+                    bHasHundreds = True
                 End If
                 If b(8) = Asc(":"c) Then b(8) = Asc(" "c)
                 If b(8) > 128 Then
                     b(8) -= 128
-                    bHasDots = True
+                    bHasHundreds = True
                 End If
-                If bHasDots Then
+                If bHasHundreds Then
                     s(2) = "1" & Chr(b(7)) & Chr(b(8))
                 Else
                     s(2) = Chr(b(7)) & Chr(b(8))
                 End If
-                bHasDots = False
+                bHasHundreds = False
                 If b(9) = Asc(":"c) Then b(9) = Asc(" "c)
                 If b(9) > 128 Then
                     b(9) -= 128
-                    bHasDots = True
+                    bHasHundreds = True
                 End If
                 If b(10) = Asc(":"c) Then b(10) = Asc(" "c)
                 If b(10) > 128 Then
                     b(10) -= 128
-                    bHasDots = True
+                    bHasHundreds = True
                 End If
-                If bHasDots Then
+                If bHasHundreds Then
                     s(3) = "1" & Chr(b(9)) & Chr(b(10))
                 Else
                     s(3) = Chr(b(9)) & Chr(b(10))
@@ -303,9 +303,9 @@ Public Class clsConsole
 
                 '14 | HornStatus  | Message Key. "on" or "off".
                 '15 | ClockRunning   | Message Key. True or False
-                Dim b1(1) As Byte
-                b1(0) = b(42)
-                Dim bits As New Collections.BitArray(b1)
+                Dim bFlags(1) As Byte
+                bFlags(0) = b(42)
+                Dim bits As New Collections.BitArray(bFlags)
                 If bits.Get(0) Then s(14) = "ON" Else s(14) = "OFF"
                 '17 | EndOfPeriod   | Message Key. True or False. Will be "T" while there is no time on the clock, "F" otherwise.
                 If bits.Get(2) Then s(17) = "T" Else s(17) = "F"
@@ -390,13 +390,13 @@ Public Class clsConsole
                             End Select
                             If IsNumeric(s(1).Trim) Then
                                 Dim iP As Integer = 0
-                                Dim bCryFoul As Boolean = False
+                                Dim bNotInteger As Boolean = False
                                 Try
                                     iP = CType(s(1).Trim, Integer)
                                 Catch ex As Exception
-                                    bCryFoul = True
+                                    bNotInteger = True
                                 End Try
-                                If iP >= 1 And Not bCryFoul Then
+                                If iP >= 1 And Not bNotInteger Then
                                     If iP Mod 2 = 0 Then
                                         RaiseEvent DataEvent("EvenPeriod_TALRENIXHockey")
                                     Else
