@@ -669,12 +669,12 @@ Public Class clsConsole
         End Select
     End Sub
     ''' <summary>
-    ''' The results come back through the two ByRef arguments, and the return value is never set.
+    ''' The results come back through the two ByRef arguments.
     ''' The high bit on the first byte means the clock is stopped, and on the second byte it means
     ''' ':' instead of '.'. Example: ':', '4', '8', '5', none with the high bit, give "4.85" and
     ''' "T".
     ''' </summary>
-    Private Function FigureOutClock(ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte, ByVal b4 As Byte, ByRef sClockText As String, ByRef sClockRunningText As String) As String
+    Private Sub FigureOutClock(ByVal b1 As Byte, ByVal b2 As Byte, ByVal b3 As Byte, ByVal b4 As Byte, ByRef sClockText As String, ByRef sClockRunningText As String)
         Dim s1, s2, s3, s4 As String
         s1 = "" : s2 = "" : s3 = "" : s4 = ""
         sClockText = "" : sClockRunningText = ""
@@ -705,5 +705,5 @@ Public Class clsConsole
         End If
         If b4 = Asc(":"c) Then s4 = "" Else s4 = Chr(b4)
         sClockText = s1 & s2 & s3 & s4
-    End Function
+    End Sub
 End Class
